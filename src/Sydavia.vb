@@ -31,6 +31,7 @@ Public Class Sydavia
   Private intCorrecaoNivel As Integer
   Private objImagem As Image
   Private objOLEImagem As Object
+  Private strArquivoAX As String = Path.Combine(Path.GetTempPath(), "AX" & Guid.NewGuid().ToString())
 
 #End Region
 
@@ -223,8 +224,8 @@ Public Class Sydavia
          objEncoder.QRCodeEncodeMode = QRCodeEncoder.ENCODE_MODE.NUMERIC
       End If
 
-      objEncoder.QRCodeScale = 4
-      objEncoder.QRCodeVersion = 4
+      objEncoder.QRCodeScale = intQRCodeTamanho
+      objEncoder.QRCodeVersion = intQRCodeVersao
 
       If intQRCodeCorrecao = Sydavia.TipoCorrecao.Correcao_H Then
          objEncoder.QRCodeErrorCorrect = QRCodeEncoder.ERROR_CORRECTION.H
@@ -260,7 +261,9 @@ Public Class Sydavia
 
       Try
          'lê imagem do arquivo nomeado
-         Me.QRCodeImagem = New Bitmap(strNomeCompletoArquivoJPG)
+         Using objArquivo As New Bitmap(strNomeCompletoArquivoJPG)
+            Me.QRCodeImagem = New Bitmap(objArquivo)
+         End Using
          imageFile = New QRCodeBitmapImage(Me.QRCodeImagem)
          'decodifica a imagem
          Me.QRCodeTexto = decoder.decode(imageFile)
@@ -302,7 +305,7 @@ Public Class Sydavia
       End If
 
       Try
-         osw = New FileStream("AX", FileMode.Create)
+         osw = New FileStream(strArquivoAX, FileMode.Create)
          '   grava o arquivo 
          Me.QRCodeImagem.Save(osw, ImageFormat.Jpeg)
       Catch ex As Exception

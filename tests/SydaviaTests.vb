@@ -1,5 +1,4 @@
-' Each test runs in a temp folder of its own, which is also the working folder where the class
-' writes its side copy AX.
+' Each test runs in a temp folder of its own, which is also its working folder.
 Public Class SydaviaTests
    Implements IDisposable
 
@@ -26,10 +25,13 @@ Public Class SydaviaTests
    <InlineData("SYDAVIA 2026 $%*+-./:", Sydavia.TipoEncoding.Encode_AlphaNumeric, Sydavia.TipoCorrecao.Correcao_L)>
    <InlineData("0123456789", Sydavia.TipoEncoding.Encode_Numeric, Sydavia.TipoCorrecao.Correcao_Q)>
    <InlineData("texto 1", Sydavia.TipoEncoding.Encode_Byte, Sydavia.TipoCorrecao.Correcao_H)>
-   Public Sub GeneratedCodeSavedAsJpegReadsBackTheSameText(ByVal text As String, ByVal encoding As Sydavia.TipoEncoding, ByVal correction As Sydavia.TipoCorrecao)
+   <InlineData("This text has far too many bytes for a QR code of version four at level M.", Sydavia.TipoEncoding.Encode_Byte, Sydavia.TipoCorrecao.Correcao_M, 3, 10)>
+   Public Sub GeneratedCodeSavedAsJpegReadsBackTheSameText(ByVal text As String, ByVal encoding As Sydavia.TipoEncoding, ByVal correction As Sydavia.TipoCorrecao, Optional ByVal size As Integer = 4, Optional ByVal version As Integer = 4)
       Dim file As String = Path.Combine(folder, "qr.jpg")
       Dim qr As New Sydavia()
-      qr.GerarQRCode(text, encoding, , , correction)
+      qr.GerarQRCode(text, encoding, size, version, correction)
+      ' 17 + 4 * version modules a side and a quiet zone of 4 on each side, size pixels a module.
+      Assert.Equal((25 + 4 * version) * size, qr.QRCodeImagem.Width)
       qr.SalvarQRCode(file)
       Assert.Equal(text, ReadBack(file))
    End Sub
@@ -85,10 +87,11 @@ Public Class SydaviaTests
    End Sub
 
    <Fact>
-   Public Sub EveryImageIsAlsoWrittenToAX()
-      Call New Sydavia().GerarQRCode("cópia AX")
-      System.IO.File.Copy("AX", "copia.jpg")
-      Assert.Equal("cópia AX", ReadBack("copia.jpg"))
+   Public Sub GenerationWorksInAWorkingFolderThatCannotBeWritten()
+      Environment.CurrentDirectory = "/proc"
+      Dim qr As New Sydavia()
+      qr.GerarQRCode("pasta só de leitura")
+      Assert.NotNull(qr.QRCodeImagem)
    End Sub
 
    <Fact>
