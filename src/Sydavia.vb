@@ -257,22 +257,22 @@ Public Class Sydavia
          Throw New Exception("Arquivo .JPG informado não existe")
       End If
 
-      Dim imageFile As QRCodeBitmapImage
+      Dim bitmapImage As QRCodeBitmapImage
 
       Try
          'lê imagem do arquivo nomeado
          Using objArquivo As New Bitmap(strNomeCompletoArquivoJPG)
             Me.QRCodeImagem = New Bitmap(objArquivo)
          End Using
-         imageFile = New QRCodeBitmapImage(Me.QRCodeImagem)
+         bitmapImage = New QRCodeBitmapImage(Me.QRCodeImagem)
          'decodifica a imagem
-         Me.QRCodeTexto = decoder.decode(imageFile)
+         Me.QRCodeTexto = decoder.decode(bitmapImage)
 
       Catch ex As Exception
          Throw New Exception("Método LerImagemQRCode", ex)
       Finally
          decoder = Nothing
-         imageFile = Nothing
+         bitmapImage = Nothing
       End Try
 
    End Sub
