@@ -71,7 +71,7 @@ Public Class Sydavia
 
 
   ''' <summary>
-  ''' The enum is stored in an Integer field and converted back on read, so the numbering above is
+  ''' The enum is stored in an Integer field and converted back on read, so TipoEncoding's numbering is
   ''' what persists.
   ''' </summary>
   Public Property QRCodeEncoding() As TipoEncoding
